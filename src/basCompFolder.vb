@@ -138,6 +138,7 @@ Module basCompFolder
     ''' </summary>
     ''' <remarks></remarks>
     Sub Main()
+        System.Text.Encoding.RegisterProvider(System.Text.CodePagesEncodingProvider.Instance)
 
         ' GetCommandLineArgs puts the program path at index 0, so exactly two folder arguments
         ' give Length 3.
@@ -377,6 +378,10 @@ Module basCompFolder
             ' Logged before the writer is closed below.
             PutLog("End", 0)
 
+        End If
+        If strError.Length > 0 Then
+            Console.WriteLine(strError)
+            Console.WriteLine(strHowToUse)
         End If
         '#################################################################################
         'ログファイルのImageを閉じる
@@ -1355,7 +1360,7 @@ Module basCompFolder
                         ' days ago is deleted and one from exactly 90 days ago is kept.
                         If lngYmd < lngDell Then
                             '削除する
-                            pFolderDelete(strFiles(ix))
+                            pFileDelete(strFiles(ix), "")
                             lngDelCount = lngDelCount + 1
                         End If
                     End If
