@@ -1,5 +1,4 @@
 Option Explicit On
-Imports System.IO
 
 ''' <summary>
 ''' Runs the built weldeRix as a user does: a fresh copy of its build output (empty Setting/ and

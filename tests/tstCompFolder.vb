@@ -1,6 +1,4 @@
 Option Explicit On
-Imports System.IO
-Imports Xunit
 
 ''' <summary>One test a job of weldeRix, through the built program.</summary>
 Public Class tstCompFolder

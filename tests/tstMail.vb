@@ -1,6 +1,4 @@
 Option Explicit On
-Imports System.IO
-Imports Xunit
 
 ''' <summary>Job 4 against the real SMTP server aiosmtpd on a free loopback port.</summary>
 Public Class tstMail

@@ -4,8 +4,6 @@
 ' %%, the caret escapes, > and >> redirection (Shift-JIS, CRLF), FC "a" "b" /A /L,
 ' COMP "a" "b" /M and exit N. FC compares text lines, COMP bytes, for real.
 Option Explicit On
-Imports System.IO
-Imports System.Text
 
 Module basCmd
 
