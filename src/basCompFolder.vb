@@ -417,11 +417,11 @@ Module basCompFolder
 
         Try
             For ix = 0 To infF.Length - 1
-                ' The target path is made by replacing the folder A text inside the full path. For
-                ' example, folder A "C:\src" and file "C:\src\sub\a.txt" with folder B "D:\dst"
-                ' give "D:\dst\sub\a.txt". String.Replace is case-sensitive, so this relies on the
-                ' listed paths starting with folder A exactly as it was given on the command line.
-                strPath = infF(ix).strFileFullA.Replace(infF(ix).strFolderA, strFolderB)
+                ' The target path is folder B followed by the path below folder A. For example,
+                ' folder A "C:\src" and file "C:\src\sub\a.txt" with folder B "D:\dst" give
+                ' "D:\dst\sub\a.txt". This relies on the listed paths starting with folder A exactly
+                ' as it was given on the command line.
+                strPath = strFolderB & infF(ix).strFileFullA.Substring(infF(ix).strFolderA.Length)
                 pRetVal = basFile.pChk_File(strPath)
                 If pRetVal = basComm.eRetCode.failed Then
                     infF(ix).bolChkFindFileSaki = False
@@ -629,7 +629,7 @@ Module basCompFolder
                         ' path with folder B removed. The marker stays outside EscapeBatText
                         ' because it holds no characters that cmd treats specially.
                         rSw.WriteLine("ECHO " & mKEY_MSG_START_FILE & EscapeBatText(inf(ix).strFileFullA & " ⇒ " & _
-                                      inf(ix).strFileFullB.Replace(inf(ix).strFolderB, ""), True) & " >> " & strLogOut)
+                                      inf(ix).strFileFullB.Substring(inf(ix).strFolderB.Length), True) & " >> " & strLogOut)
 
 
                         strCommand = strPgm

@@ -8,6 +8,8 @@ Public Class tstCompFolder
         r.pWrite("B/same.txt", "hello" & vbLf)
         r.pWrite("A/a&b%c.txt", "1" & vbLf)
         r.pWrite("B/a&b%c.txt", "1" & vbLf)
+        r.pWrite("A/AB.txt", "2" & vbLf)
+        r.pWrite("B/AB.txt", "2" & vbLf)
         r.pWrite("A/sub/diff.txt", "a" & vbLf & "b" & vbLf & "c" & vbLf)
         r.pWrite("B/sub/diff.txt", "a" & vbLf & "B" & vbLf & "c" & vbLf)
         Return r
@@ -21,6 +23,7 @@ Public Class tstCompFolder
         Assert.Contains(" FC による比較を開始しました.", strLog)
         Assert.Matches("A/same\.txt ⇒ /same\.txt\s+: 一致", strLog)
         Assert.Matches("A/a&b%c\.txt ⇒ /a&b%c\.txt\s+: 一致", strLog)
+        Assert.Matches("A/AB\.txt ⇒ /AB\.txt\s+: 一致", strLog)
         Assert.Matches("A/sub/diff\.txt ⇒ /sub/diff\.txt\s+: \*\*\*\*\* A/sub/diff\.txt", strLog)
         Assert.DoesNotMatch("diff\.txt\s+: 一致", strLog)
         Assert.Contains("エラーメール送信.準備中です.", strLog)
