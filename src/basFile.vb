@@ -128,7 +128,7 @@ Module basFile
             If strPattern.Length = 0 Then strPattern = "*"
             Dim lst As New List(Of String)
             For Each strPath As String In If(bolFolder, Directory.GetFileSystemEntries(strFolder, strPattern, opt), Directory.GetFiles(strFolder, strPattern, opt))
-                If File.GetLastWriteTime(strPath) < dtFrom Then Continue For
+                If dtFrom > DateTime.MinValue AndAlso File.GetLastWriteTime(strPath) < dtFrom Then Continue For
                 If strExcludeName IsNot Nothing AndAlso Array.IndexOf(strExcludeName, pGetFilePathName2FileNameNet(strPath)) >= 0 Then Continue For
                 lst.Add(strPath)
             Next
