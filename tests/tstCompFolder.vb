@@ -1,6 +1,6 @@
 Option Explicit On
 
-''' <summary>One test a job of weldeRix, through the built program.</summary>
+''' <summary>weldeRix's comparison, settings and logs, through the built program.</summary>
 Public Class tstCompFolder
 
     Private Shared Function pMakeFolders(ByVal r As clsTestRun) As clsTestRun
@@ -16,7 +16,7 @@ Public Class tstCompFolder
     End Function
 
     <Fact>
-    Public Sub Job1_FC_EqualFilesMatchAndADifferingFileIsAnError()
+    Public Sub FC_EqualFilesMatchAndADifferingFileIsAnError()
         Dim r As clsTestRun = pMakeFolders(New clsTestRun())
         r.pRun("A", "B")
         Dim strLog As String = r.pLog()
@@ -30,7 +30,7 @@ Public Class tstCompFolder
     End Sub
 
     <Fact>
-    Public Sub Job2_COMP_ComparesByteByByte()
+    Public Sub COMP_ComparesByteByByte()
         Dim r As clsTestRun = pMakeFolders(New clsTestRun())
         r.pIni("CHK_COMP_APP:1")
         r.pRun("A", "B")
@@ -42,7 +42,7 @@ Public Class tstCompFolder
     End Sub
 
     <Fact>
-    Public Sub Job3_AFileMissingUnderBIsAnErrorAndNotCompared()
+    Public Sub AFileMissingUnderBIsAnErrorAndNotCompared()
         Dim r As New clsTestRun()
         r.pWrite("A/only.txt", "x")
         Directory.CreateDirectory(Path.Combine(r.strWork, "B"))
@@ -54,7 +54,7 @@ Public Class tstCompFolder
     End Sub
 
     <Fact>
-    Public Sub Job5_SettingsAreWrittenAndAPlainPasswordIsEncoded()
+    Public Sub SettingsAreWrittenAndAPlainPasswordIsEncoded()
         Dim r As New clsTestRun()
         r.pRun("A", "B")
         Dim strIni As String = r.pReadSJis("Setting/infCompFolder.ini")
@@ -75,7 +75,7 @@ Public Class tstCompFolder
     End Sub
 
     <Fact>
-    Public Sub Job6_LogFileNameHeaderAndAppend()
+    Public Sub LogFileNameHeaderAndAppend()
         Dim r As New clsTestRun()
         r.pIni("LOG_FILE:mylog", "LOG_FILE_FORMAT:0")
         r.pRun("A", "B")
@@ -92,7 +92,7 @@ Public Class tstCompFolder
     End Sub
 
     <Fact>
-    Public Sub Job7_OldDatedLogsAreDeleted()
+    Public Sub OldDatedLogsAreDeleted()
         Dim r As New clsTestRun()
         r.pIni("LOG_RETAIN_DAY_NUM:30")
         r.pWrite("app/Log/logCompFolder_" & Now.AddDays(-31).ToString("yyyyMMdd") & ".txt", "old")
@@ -103,7 +103,7 @@ Public Class tstCompFolder
     End Sub
 
     <Fact>
-    Public Sub Job8_TheBatchFileIsDeletedOnlyWithFileDelete1()
+    Public Sub TheBatchFileIsDeletedOnlyWithFileDelete1()
         Dim r As clsTestRun = pMakeFolders(New clsTestRun())
         r.pRun("A", "B")
         Assert.False(File.Exists(Path.Combine(r.strTemp, "weldeRix.bat")))
@@ -115,7 +115,7 @@ Public Class tstCompFolder
     End Sub
 
     <Fact>
-    Public Sub Job9_MissingFoldersAreLoggedAndNothingCompared()
+    Public Sub MissingFoldersAreLoggedAndNothingCompared()
         Dim r As New clsTestRun()
         r.pRun("noA", "noB")
         Dim strLog As String = r.pLog()
@@ -126,7 +126,7 @@ Public Class tstCompFolder
     End Sub
 
     <Fact>
-    Public Sub Job10_AWrongArgumentCountShowsUsageAndWritesNoLog()
+    Public Sub AWrongArgumentCountShowsUsageAndWritesNoLog()
         Dim r As New clsTestRun()
         r.pRun()
         Assert.Contains("引数がありません.", r.strOut)

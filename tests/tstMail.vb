@@ -1,10 +1,10 @@
 Option Explicit On
 
-''' <summary>Job 4 against the real SMTP server aiosmtpd on a free loopback port.</summary>
+''' <summary>The error mail, against the real SMTP server aiosmtpd on a free loopback port.</summary>
 Public Class tstMail
 
     <Fact>
-    Public Sub Job4_OneMailToEveryAddressOnlyWhenAllSettingsAreThere()
+    Public Sub OneMailToEveryAddressOnlyWhenAllSettingsAreThere()
         Dim r As New clsTestRun()
         r.pWrite("A/diff.txt", "1" & vbLf)
         r.pWrite("B/diff.txt", "2" & vbLf)
