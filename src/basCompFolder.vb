@@ -1,6 +1,5 @@
 Option Explicit On
 Imports System.IO
-Imports Microsoft.VisualBasic.FileIO
 
 ''' <summary>
 ''' フォルダのファイルを比較する
@@ -148,7 +147,6 @@ Module basCompFolder
         Dim strHowToUse As String = ""
 
         Dim strError As String = ""
-        Dim strPath2App As String = basFile.pGetAppPath()
         Dim strMessage As String = ""
 
         Dim infS As minfSetting
@@ -706,11 +704,9 @@ Module basCompFolder
         Dim intCols As Integer = 0
 
         Dim strLine As String = ""
-        Dim bolNumber As Double = 0
         Dim strKey As String
         Dim strLine_Value As String = ""
         Dim sgnNumber As Double = 0
-        Dim bolTrueFalse As Boolean = False
 
         ''# --- 初期値設定
         SetDefaultSetting(rinfS)
@@ -752,12 +748,6 @@ Module basCompFolder
                             ' fall to Case Else.
                             strKey = Mid(strLine, 1, intCols)
                             strLine_Value = Mid(strLine, intCols + 1)
-
-                            If UCase(strLine_Value) = "TRUE" Then
-                                bolTrueFalse = True
-                            Else
-                                bolTrueFalse = False
-                            End If
 
                             sgnNumber = pIn2Number(strLine_Value)
 
@@ -1017,7 +1007,6 @@ Module basCompFolder
 
         Dim ix As Integer = -1
         Dim strList() As String = Nothing
-        Dim intCols As Integer = 0
 
         Dim strMsg As String = ""
         Dim Pinf As pinfFile
@@ -1172,8 +1161,6 @@ Module basCompFolder
 
             Try
 
-                Dim mMsg As New System.Net.Mail.MailMessage(infS.strMailFrom, infS.strMailTo, strSubject, strBody)
-
                 '#####################################
                 '# 認証用.  
                 mSmtp.Host = infS.strSMTPServer
@@ -1314,7 +1301,6 @@ Module basCompFolder
         Dim strFiles() As String = Nothing
         Dim strFilesFileOnly As String = ""
         Dim ix As Integer = 0
-        Dim lngDelCount As Integer = 0
 
         ''#############################################
         '保存日数が0という値はない、となっているので、
@@ -1361,7 +1347,6 @@ Module basCompFolder
                         If lngYmd < lngDell Then
                             '削除する
                             pFileDelete(strFiles(ix), "")
-                            lngDelCount = lngDelCount + 1
                         End If
                     End If
                 Next ix
