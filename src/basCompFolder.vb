@@ -225,7 +225,7 @@ Module basCompFolder
                 '# すでに存在するときは、
                 '# 先頭に改行は付加しない
                 pRetVal = basFile.pChk_File(strLogFile)
-                If pRetVal = bolFirst Then
+                If pRetVal = basComm.eRetCode.failed Then
                     bolFirst = True
                 Else
                     bolFirst = False
@@ -876,7 +876,7 @@ Module basCompFolder
             'False
         End If
         ' Zero retention days are written as 90.
-        If pIn2Number(infS.intLogDays) = 0 Then infS.intLogDays = 90
+        If infS.intLogDays = 0 Then infS.intLogDays = 90
 
         Try
 
@@ -975,7 +975,7 @@ Module basCompFolder
 
             sW.WriteLine("")
             sW.WriteLine("# ログ保持期間(日).")
-            sW.WriteLine(mKEY_LOG_RETAIN_DAY_NUM & pIn2Number(infS.intLogDays).ToString)
+            sW.WriteLine(mKEY_LOG_RETAIN_DAY_NUM & infS.intLogDays.ToString)
             sW.Close()
             sW.Dispose()
 
