@@ -159,7 +159,7 @@ Module basCompFolder
         Dim strPathLog As String = GetPathLog()
         Dim bolFirst As Boolean = False
         Dim bolFileOK As Boolean = False
-        Dim bolChkFolderExist As Boolean = False
+        Dim bolChkFolderNotExist As Boolean = False
 
         Dim inf() As minfFiles = Nothing
 
@@ -280,9 +280,9 @@ Module basCompFolder
                 'true
             Else
                 PutLog("確認元フォルダが存在しない : " & strArgFolderA, 2)
-                ' bolChkFolderExist is True when either folder is missing. Both folders are
+                ' bolChkFolderNotExist is True when either folder is missing. Both folders are
                 ' checked first so both can be logged.
-                bolChkFolderExist = True
+                bolChkFolderNotExist = True
             End If
 
             pRetVal = basFile.pChk_Folder(strArgFolderB)
@@ -290,9 +290,9 @@ Module basCompFolder
                 'true
             Else
                 PutLog("確認先フォルダが存在しない : " & strArgFolderB, 2)
-                bolChkFolderExist = True
+                bolChkFolderNotExist = True
             End If
-            If bolChkFolderExist Then
+            If bolChkFolderNotExist Then
                 'False
             Else
 
@@ -452,12 +452,12 @@ Module basCompFolder
         Dim strMessage As String = ""
         Dim intReadLine As Integer = -1
         Dim strFileName As String = ""
-        Dim strStr As String = "相違点は検出"
+        Dim strMatchText As String = "相違点は検出"
 
         If infS.bolCheckComp = False Then
-            strStr = "相違点は検出"
+            strMatchText = "相違点は検出"
         Else
-            strStr = "違いはありません"
+            strMatchText = "違いはありません"
         End If
 
         Try
@@ -488,7 +488,7 @@ Module basCompFolder
                                         ' A verdict line containing the text counts as a match.
                                         ' Any other text on that line is taken as a mismatch and
                                         ' added to the mail report, one error per file.
-                                        If strMessage.IndexOf(strStr) > -1 Then
+                                        If strMessage.IndexOf(strMatchText) > -1 Then
                                             strMessage = strFileName & " : 一致"
                                             PutLog(strMessage, 2)
                                         Else
@@ -681,8 +681,8 @@ Module basCompFolder
     Private Function GetPathLog() As String
 
         ' Logs live in a "Log" folder next to the executable, created if missing.
-        Dim strPGPPath As String = pGetPath2Exe()
-        GetPathLog = basFile.pAdd_PathFileNet(strPGPPath, "Log")
+        Dim strPath2App As String = pGetPath2Exe()
+        GetPathLog = basFile.pAdd_PathFileNet(strPath2App, "Log")
 
         pCreateFolder(GetPathLog)
 
@@ -706,7 +706,7 @@ Module basCompFolder
         Dim strLine As String = ""
         Dim strKey As String
         Dim strLine_Value As String = ""
-        Dim sgnNumber As Double = 0
+        Dim dblNumber As Double = 0
 
         ''# --- 初期値設定
         SetDefaultSetting(rinfS)
@@ -749,7 +749,7 @@ Module basCompFolder
                             strKey = Mid(strLine, 1, intCols)
                             strLine_Value = Mid(strLine, intCols + 1)
 
-                            sgnNumber = pIn2Number(strLine_Value)
+                            dblNumber = pIn2Number(strLine_Value)
 
                             Select Case strKey
                                 Case mKEY_LOG_FILE
@@ -761,7 +761,7 @@ Module basCompFolder
 
 
                                 Case mKEY_LOG_FILE_FORMAT
-                                    rinfS.intLogFormatNum = sgnNumber
+                                    rinfS.intLogFormatNum = dblNumber
 
                                 Case mKEY_SMTP_SERVER
                                     rinfS.strSMTPServer = strLine_Value
@@ -777,7 +777,7 @@ Module basCompFolder
 
                                 Case mKEY_SMTP_SSL
                                     ' Only 1 turns such a switch on; any other value turns it off.
-                                    If sgnNumber = 1 Then
+                                    If dblNumber = 1 Then
                                         rinfS.bolSMTPSSL = True
                                     Else
                                         rinfS.bolSMTPSSL = False
@@ -790,24 +790,24 @@ Module basCompFolder
                                     rinfS.strMailTo = strLine_Value
 
                                 Case mKEY_CHK_COMP_APP
-                                    If sgnNumber = 1 Then
+                                    If dblNumber = 1 Then
                                         rinfS.bolCheckComp = True
                                     Else
                                         rinfS.bolCheckComp = False
                                     End If
 
                                 Case mKEY_FILE_DELETE
-                                    If sgnNumber = 1 Then
+                                    If dblNumber = 1 Then
                                         rinfS.bolFileDelete = True
                                     Else
                                         rinfS.bolFileDelete = False
                                     End If
                                 Case mKEY_LOG_RETAIN_DAY_NUM
                                     ' Zero or negative days become 90.
-                                    If sgnNumber <= 0 Then
-                                        sgnNumber = 90
+                                    If dblNumber <= 0 Then
+                                        dblNumber = 90
                                     End If
-                                    rinfS.intLogDays = sgnNumber
+                                    rinfS.intLogDays = dblNumber
 
                                 Case mKEY_ENCRYPT
                                     ' Any non-empty ENCRYPT: value marks the stored password as
@@ -1296,7 +1296,7 @@ Module basCompFolder
     Private Sub DelFileLogFolder(ByVal infS As minfSetting)
         Dim strPath_Log As String = GetPathLog()
         Dim intLogDays As Integer = infS.intLogDays
-        Dim lngDell As Long = 0
+        Dim lngYmdDel As Long = 0
         Dim lngYmd As Long = 0
         Dim strFiles() As String = Nothing
         Dim strFilesFileOnly As String = ""
@@ -1315,7 +1315,7 @@ Module basCompFolder
         End If
 
         '### n日前のYYYYMMDDは？
-        lngDell = pIn2Number(Format(DateAdd(DateInterval.Day, -intLogDays, Now()), mFORMAT_YMD_NUM))
+        lngYmdDel = pIn2Number(Format(DateAdd(DateInterval.Day, -intLogDays, Now()), mFORMAT_YMD_NUM))
 
         '# 削除対象の日付(8桁の数字)を調べる
 
@@ -1344,7 +1344,7 @@ Module basCompFolder
                     Else
                         ' Only dates before the cutoff are deleted. With 90 days, a log from 91
                         ' days ago is deleted and one from exactly 90 days ago is kept.
-                        If lngYmd < lngDell Then
+                        If lngYmd < lngYmdDel Then
                             '削除する
                             pFileDelete(strFiles(ix), "")
                         End If
